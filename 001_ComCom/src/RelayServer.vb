@@ -1,20 +1,27 @@
 ' Accepts clients on port 8080 alongside a running Sender task, and watches each client until its
 ' stream ends, then reports the shutdown through SendToClientAsync. The inner loop wakes when a
 ' new connection, the sender task or the current receiver task finishes. It restarts a faulted
-' sender and leaves the loop when the receiver faults.
+' sender and leaves the loop when the receiver completes. SendToClientAsync writes to the client
+' whose handler ran last.
 Imports System.Net.Sockets
 Public Class RelayServer
+    Private currentClient As TcpClient
+
     Public Async Function StartAsync() As Task
         Dim listener = New TcpListener(Net.IPAddress.Any, 8080)
         listener.Start()
-        Dim sender = New Sender()
+        Dim sender = New Sender(Program.FBHost, Program.FBPort, Program.Queue, Me, CancellationToken.None)
         Dim senderV = sender.StartAsync()
 
+        ' Only one accept is pending at a time, kept from the inner loop to the next pass.
+        Dim connectionTask = listener.AcceptTcpClientAsync()
         While True
-            Dim connection = Await listener.AcceptTcpClientAsync()
+            Dim connection = Await connectionTask
+            connectionTask = listener.AcceptTcpClientAsync()
 
             Dim handle =
                 Async Function(client As TcpClient)
+                    currentClient = client
                     Try
                         While True
                             ' ReadAsync returns 0 once the client closes its side, so one-byte
@@ -26,15 +33,16 @@ Public Class RelayServer
                     End Try
 
                     Await SendToClientAsync($"Client shutdown ({listener.Server.SocketType})")
+                    currentClient = Nothing
+                    client.Close()
                 End Function
 
             Dim receiverV As Task = handle(connection)
             While True
-                Dim connectionTask = listener.AcceptTcpClientAsync()
 
                 Await Task.WhenAny(connectionTask, senderV, receiverV)
 
-                If receiverV.IsFaulted Then
+                If receiverV.IsCompleted Then
                     Exit While
                 End If
 
@@ -45,15 +53,12 @@ Public Class RelayServer
 
                 Dim connectionTaskV = connectionTask
                 If connectionTaskV.IsCompleted Then
-                    connection = Await connectionTaskV
+                    Dim later = Await connectionTaskV
+                    connectionTask = listener.AcceptTcpClientAsync()
 
                     ' A later connection is not served at once: its handler is chained to run
                     ' after the current receiver task completes.
-                    receiverV = receiverV.ContinueWith(
-                        Async Function()
-                            Await senderV.ContinueWith(Sub(x) connection.Close())
-                            Return handle(connection)
-                        End Function)
+                    receiverV = receiverV.ContinueWith(Function(x) handle(later)).Unwrap()
                 End If
             End While
 
@@ -62,5 +67,8 @@ Public Class RelayServer
     End Function
 
     Public Async Function SendToClientAsync(text As String) As Task
+        If currentClient Is Nothing Then Return
+        Dim data = Encoding.ASCII.GetBytes(text)
+        Await currentClient.GetStream().WriteAsync(data, 0, data.Length)
     End Function
 End Class
