@@ -1,16 +1,24 @@
-' One RelayServer for the whole class, since it listens on the fixed port 8080.
+' One program for the whole class, since its relay listens on the fixed port 8080.
 Public Class RelayTests
     Private Shared ReadOnly Gateway As New TcpListener(IPAddress.Loopback, 0)
     Private Shared ReadOnly GatewayClient As Task(Of TcpClient)
 
     Shared Sub New()
         Gateway.Start()
-        Program.FBHost = "127.0.0.1"
-        Program.FBPort = CType(Gateway.LocalEndpoint, IPEndPoint).Port
-        ' A pool thread keeps the relay off the test runner's synchronization context; waiting for
-        ' StartAsync to return means the listener on 8080 has started.
-        Task.Factory.StartNew(Function() New RelayServer().StartAsync()).Wait()
+        Console.SetIn(New StringReader("typed" & vbLf))
+        Dim port = CType(Gateway.LocalEndpoint, IPEndPoint).Port.ToString()
+        ' Main never returns: it waits on the relay once its input ends.
+        Dim main As New Thread(Sub() Program.Main({"127.0.0.1", port})) With {.IsBackground = True}
+        main.Start()
+        ' The Sender connects only after the relay listens on 8080.
         GatewayClient = Gateway.AcceptTcpClientAsync()
+        GatewayClient.Wait(10000)
+        GatewayClient.Result.ReceiveTimeout = 10000
+    End Sub
+
+    <Fact>
+    Public Sub TypedLineReachesTheGateway()
+        Assert.Equal("typed", New StreamReader(GatewayClient.Result.GetStream()).ReadLine())
     End Sub
 
     Private Shared Function Connect() As StreamReader

@@ -18,8 +18,7 @@ Public Class SenderTests
             Dim reader As New StreamReader(client.GetStream(), Encoding.ASCII)
             Assert.Equal("first", reader.ReadLine())
             Assert.Equal("second", reader.ReadLine())
-            Thread.Sleep(200)
-            Assert.Equal(0, queue.Count)
+            Assert.True(SpinWait.SpinUntil(Function() queue.Count = 0, 5000))
             cts.Cancel()
         End Using
     End Sub
