@@ -44,6 +44,23 @@ Public Class SenderTests
     End Sub
 
     <Fact>
+    Public Sub LineTypedAfterTheGatewayClosedIsSentOnceReconnected()
+        Dim gateway As New TcpListener(IPAddress.Loopback, 0)
+        gateway.Start()
+        Dim queue As New MessageQueue()
+        Using cts = StartSender(CType(gateway.LocalEndpoint, IPEndPoint).Port, queue)
+            gateway.AcceptTcpClient().Close()
+            Thread.Sleep(500)
+            queue.Enqueue(New Message(1, "again" & vbCrLf))
+            Dim accepted = gateway.AcceptTcpClientAsync()
+            Assert.True(accepted.Wait(10000))
+            accepted.Result.ReceiveTimeout = 10000
+            Assert.Equal("again", New StreamReader(accepted.Result.GetStream()).ReadLine())
+            cts.Cancel()
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub StoredLogLineIsInTheLogFile()
         Dim text = "stored " & Guid.NewGuid().ToString()
         Logger.Info(text, True)

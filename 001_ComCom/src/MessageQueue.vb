@@ -1,6 +1,6 @@
 ' Queues messages for a consumer that reads the head before removing it. Enqueue adds a message
-' and releases a semaphore, WaitAsync awaits that semaphore, Peek or TryPeek reads the head, and
-' Commit removes it.
+' and releases a semaphore, WaitAsync awaits that semaphore and gives its count back, Peek or
+' TryPeek reads the head, and Commit removes it and takes the count.
 Imports System.Collections.Concurrent
 Imports System.IO.Pipes
 Imports System.Threading
@@ -27,6 +27,7 @@ Public Class MessageQueue
 
     Public Async Function WaitAsync(token As CancellationToken) As Task
         Await _messageAvailable.WaitAsync(token)
+        _messageAvailable.Release()
     End Function
 
     Public Function Peek() As Message
@@ -43,7 +44,7 @@ Public Class MessageQueue
 
     Public Sub Commit()
         Dim message As Message = Nothing
-        If _queue.TryDequeue(message) Then _messageAvailable.Release()
+        If _queue.TryDequeue(message) Then _messageAvailable.Wait()
     End Sub
 
 End Class

@@ -32,9 +32,12 @@ Public Class RelayServer
                     Catch
                     End Try
 
-                    Await SendToClientAsync($"Client shutdown ({listener.Server.SocketType})")
-                    currentClient = Nothing
-                    client.Close()
+                    Try
+                        Await SendToClientAsync($"Client shutdown ({listener.Server.SocketType})")
+                    Finally
+                        currentClient = Nothing
+                        client.Close()
+                    End Try
                 End Function
 
             Dim receiverV As Task = handle(connection)

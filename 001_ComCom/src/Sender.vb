@@ -19,6 +19,7 @@ Public Class Sender
         Dim listener As New TcpListener(IPAddress.Any, 6000)
         listener.Start()
         Dim client = Await listener.AcceptTcpClientAsync()
+        listener.Stop()
         Logger.Info($"Accepted connection: {client.Client.RemoteEndPoint}")
         Return client
     End Function

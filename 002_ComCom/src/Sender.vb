@@ -154,7 +154,8 @@ Public Class Sender
 
                 Dim bytesRead = Await stream.ReadAsync(bufferRx, 0, bufferRx.Length, token)
 
-                ' Zero bytes means the gateway closed the connection.
+                ' Zero bytes means the gateway closed the connection. The stream is then closed
+                ' below, so the next send fails and the Sender reconnects with that message.
                 If bytesRead = 0 Then
                     Exit Do
                 End If
@@ -172,6 +173,8 @@ Public Class Sender
             Logger.LogError("Erreur réception " & Program.FBPort & " : " & ex.Message, Program.StoreLogs)
 
         End Try
+
+        stream.Close()
 
     End Function
 
