@@ -5,6 +5,14 @@ Public Class SenderTests
         Return cts
     End Function
 
+    ' The first line that the gateway's next connection sends.
+    Private Shared Function NextLine(gateway As TcpListener) As String
+        Dim accepted = gateway.AcceptTcpClientAsync()
+        Assert.True(accepted.Wait(10000))
+        accepted.Result.ReceiveTimeout = 10000
+        Return New StreamReader(accepted.Result.GetStream()).ReadLine()
+    End Function
+
     <Fact>
     Public Sub QueuedMessagesArriveInOrderAndLeaveTheQueue()
         Dim gateway As New TcpListener(IPAddress.Loopback, 0)
@@ -35,10 +43,7 @@ Public Class SenderTests
             Thread.Sleep(1000)
             gateway = New TcpListener(IPAddress.Loopback, port)
             gateway.Start()
-            Dim accepted = gateway.AcceptTcpClientAsync()
-            Assert.True(accepted.Wait(10000))
-            accepted.Result.ReceiveTimeout = 10000
-            Assert.Equal("late", New StreamReader(accepted.Result.GetStream()).ReadLine())
+            Assert.Equal("late", NextLine(gateway))
             cts.Cancel()
         End Using
     End Sub
@@ -52,10 +57,7 @@ Public Class SenderTests
             gateway.AcceptTcpClient().Close()
             Thread.Sleep(500)
             queue.Enqueue(New Message(1, "again" & vbCrLf))
-            Dim accepted = gateway.AcceptTcpClientAsync()
-            Assert.True(accepted.Wait(10000))
-            accepted.Result.ReceiveTimeout = 10000
-            Assert.Equal("again", New StreamReader(accepted.Result.GetStream()).ReadLine())
+            Assert.Equal("again", NextLine(gateway))
             cts.Cancel()
         End Using
     End Sub
