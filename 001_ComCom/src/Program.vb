@@ -12,7 +12,7 @@ Module Program
         If positional.Length > 1 Then FBPort = Integer.Parse(positional(1))
         StoreLogs = args.Contains("--store-logs")
 
-        Dim relayV = New RelayServer().StartAsync()
+        Dim relayTask = New RelayServer().StartAsync()
         Dim nextId As Long = 1
         Dim line = Console.ReadLine()
         While line IsNot Nothing
@@ -20,7 +20,7 @@ Module Program
             nextId += 1
             line = Console.ReadLine()
         End While
-        relayV.Wait()
+        relayTask.Wait()
     End Sub
 
 End Module

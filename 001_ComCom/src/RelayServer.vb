@@ -11,7 +11,7 @@ Public Class RelayServer
         Dim listener = New TcpListener(Net.IPAddress.Any, 8080)
         listener.Start()
         Dim sender = New Sender(Program.FBHost, Program.FBPort, Program.Queue, Me, CancellationToken.None)
-        Dim senderV = sender.StartAsync()
+        Dim senderTask = sender.StartAsync()
 
         ' Only one accept is pending at a time, kept from the inner loop to the next pass.
         Dim connectionTask = listener.AcceptTcpClientAsync()
@@ -40,28 +40,26 @@ Public Class RelayServer
                     End Try
                 End Function
 
-            Dim receiverV As Task = handle(connection)
+            Dim receiverTask As Task = handle(connection)
             While True
 
-                Await Task.WhenAny(connectionTask, senderV, receiverV)
+                Await Task.WhenAny(connectionTask, senderTask, receiverTask)
 
-                If receiverV.IsCompleted Then
+                If receiverTask.IsCompleted Then
                     Exit While
                 End If
 
-                Dim senderTaskV = senderV
-                If senderTaskV.IsFaulted Then
-                    senderV = sender.StartAsync()
+                If senderTask.IsFaulted Then
+                    senderTask = sender.StartAsync()
                 End If
 
-                Dim connectionTaskV = connectionTask
-                If connectionTaskV.IsCompleted Then
-                    Dim later = Await connectionTaskV
+                If connectionTask.IsCompleted Then
+                    Dim later = Await connectionTask
                     connectionTask = listener.AcceptTcpClientAsync()
 
                     ' A later connection is not served at once: its handler is chained to run
                     ' after the current receiver task completes.
-                    receiverV = receiverV.ContinueWith(Function(x) handle(later)).Unwrap()
+                    receiverTask = receiverTask.ContinueWith(Function(x) handle(later)).Unwrap()
                 End If
             End While
 
