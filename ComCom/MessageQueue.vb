@@ -2,7 +2,6 @@
 ' and releases a semaphore, WaitAsync awaits that semaphore and gives its count back, Peek or
 ' TryPeek reads the head, and Commit removes it and takes the count.
 Imports System.Collections.Concurrent
-Imports System.IO.Pipes
 Imports System.Threading
 
 Public Class MessageQueue

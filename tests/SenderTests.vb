@@ -1,7 +1,7 @@
 Public Class SenderTests
     Private Shared Function StartSender(port As Integer, queue As MessageQueue) As CancellationTokenSource
         Dim cts As New CancellationTokenSource()
-        Dim unused = Task.Run(Function() New Sender("127.0.0.1", port, queue, New RelayServer(), cts.Token).StartAsync())
+        Task.Run(Function() New Sender("127.0.0.1", port, queue, New RelayServer(), cts.Token).StartAsync())
         Return cts
     End Function
 
